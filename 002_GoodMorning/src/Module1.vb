@@ -28,7 +28,7 @@ Module Module1
         voice.Speak("Good morning! Here are your Engadget headlines.", speechFlag)
 
         voice.WaitUntilDone(2500)
-        Dim url As New System.Uri("http://www.engadget.com/rss.xml")
+        Dim url As New System.Uri(My.Settings.FeedUrl)
         Dim c1 As New RssChannel(url)
         Dim count As Integer = 0
         For Each s As RssItem In c1.Items

@@ -15,6 +15,15 @@ Friend NotInheritable Class Settings
             Return defaultInstance
         End Get
     End Property
+    
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("http://www.engadget.com/rss.xml")>  _
+    Public ReadOnly Property FeedUrl() As String
+        Get
+            Return CType(Me("FeedUrl"),String)
+        End Get
+    End Property
 End Class
 
 Namespace My
