@@ -387,11 +387,14 @@ namespace Jalvenix.org{
    
     
     /// <summary>
-    /// The checksum of {0x00} is 0, so Send waits for a 0 byte back.
+    /// The interface answers the OK byte 0x00 with its ready byte 0x55.
     /// </summary>
     private static void SendOK(SerialPort sp){
     byte[] okSignal = {0x00};
-    Send(okSignal, 1, sp);
+    sp.Write(okSignal, 0, 1);
+    if(0x55 != sp.ReadByte()){
+    	throw new ApplicationException("Interface not ready");
+    }
     }
 
 	/// <summary>

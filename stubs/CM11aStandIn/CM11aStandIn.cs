@@ -1,7 +1,8 @@
 // Stand-in for the CM11a X10 computer interface, a device that can't be had here. It opens a
 // pseudo-terminal and links it at the path it is given (COM1 in the current folder is what
-// CM11a.GetSerialPort(1) opens), answers each frame the port writes with its checksum, and each
-// poll with one queued command. Each line typed on standard input, such as "N5 On", queues one.
+// CM11a.GetSerialPort(1) opens), answers each frame the port writes with its checksum, the OK
+// byte 00 with the ready byte 55, and each poll with one queued command. Each line typed on
+// standard input, such as "N5 On", queues one.
 using System;
 using System.Collections.Concurrent;
 using System.IO;
@@ -72,7 +73,7 @@ public class CM11aStandIn : IDisposable{
         string hex = BitConverter.ToString(frame).Replace('-', ' ');
         Frames.Enqueue(hex);
         Console.WriteLine(hex);
-        write(master, new byte[]{ (byte)frame.Sum(x => x) }, 1);
+        write(master, new byte[]{ frame[0] == 0x00 ? (byte)0x55 : (byte)frame.Sum(x => x) }, 1);
       }
     }catch (EndOfStreamException){
       // Every handle on the terminal is closed.
