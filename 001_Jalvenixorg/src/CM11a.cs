@@ -26,8 +26,8 @@ namespace Jalvenix.org{
   }
   
   /// <summary>
-  /// Blocks until a command decodes. Every exception, including serial port errors, counts as "no
-  /// command yet", so the only way out is a successful decode.
+  /// Blocks until a command decodes. The library's own Exception counts as "no command yet"; serial
+  /// port errors go to the caller.
   /// </summary>
   public static X10Command WaitForCommand(SerialPort sp, int msRefreshInterval){
     X10Command incomingCommand = null;
@@ -35,7 +35,7 @@ namespace Jalvenix.org{
     while (true){
       try{
         incomingCommand = TranslateCommand(GetBuffer(sp));
-      }catch{
+      }catch(Exception e) when (e.GetType() == typeof(Exception)){
         // Exceptions just mean we didn't translate the buffer
       }
       if(incomingCommand!=null){

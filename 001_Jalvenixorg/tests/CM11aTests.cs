@@ -28,6 +28,15 @@ public class CM11aTests{
   }
 
   [Fact]
+  public async Task WaitForCommandThrowsOnceThePortIsClosed(){
+    using (CM11aStandIn standIn = new CM11aStandIn("COM2"))
+    using (SerialPort sp = CM11a.GetSerialPort(2)){
+      sp.Close();
+      await Assert.ThrowsAsync<InvalidOperationException>(() => Task.Run(() => CM11a.WaitForCommand(sp, 50)).WaitAsync(TimeSpan.FromSeconds(10)));
+    }
+  }
+
+  [Fact]
   public void GetCommandThrowsWhenNothingIsWaitingAndClearBufferStaysQuiet(){
     using (CM11aStandIn standIn = new CM11aStandIn("COM2"))
     using (SerialPort sp = CM11a.GetSerialPort(2)){
