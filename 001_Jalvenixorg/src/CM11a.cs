@@ -324,7 +324,7 @@ namespace Jalvenix.org{
         i++;
     	} while( (Checksum(buffer) != recChecksum) && (MaxRetries > i));
 
-      	if(MaxRetries <= i)
+      	if(Checksum(buffer) != recChecksum)
 	 {
 		throw new ApplicationException("Too Many Retries");
       	}
