@@ -318,7 +318,7 @@ namespace Jalvenix.org{
       	// this byte does not match the checksum.
       	if(0x5A == recChecksum){
       		byte[] poll = new byte[1];
-      		poll[0] = (byte)0xC3;
+      		poll[0] = 0xC3;
       		sp.Write(poll, 0, 1);
         }
         i++;
